@@ -106,7 +106,8 @@ Module SqlServer
                 End Select
                 Enviar(red, salida.ToArray())
             Loop
-        Catch ex As Exception When TypeOf ex Is EndOfStreamException OrElse TypeOf ex Is IOException
+        Catch ex As Exception
+            If Not TypeOf ex Is EndOfStreamException Then Console.Error.WriteLine(ex.Message)
         Finally
             cn.Dispose()
             cliente.Close()
