@@ -65,21 +65,15 @@ Public Class PreciosTests
     End Sub
 
     <Fact>
-    Public Sub DsRecorrerCodigoDaLosActivosDeLasLineas2Y3()
+    Public Sub LosListadosGeneralYDeTelefoniaSeparanPorLineaYDejanFueraLosInactivos()
         Producto(14, 1, 1, 1)
         Producto(14, 2, 2, 1)
         Producto(14, 3, 3, 1)
         Producto(14, 4, 2, 0)
-        Assert.Equal({2L, 3L}, Codigos(New sentMantenimientoPrecio().DsRecorrerCodigo(14)))
-    End Sub
-
-    <Fact>
-    Public Sub DsRecorrerCodigoTelefoniaDaLosActivosDeLasLineas1Y3()
-        Producto(15, 1, 1, 1)
-        Producto(15, 2, 2, 1)
-        Producto(15, 3, 3, 1)
-        Producto(15, 4, 1, 0)
-        Assert.Equal({1L, 3L}, Codigos(New sentMantenimientoPrecio().DsRecorrerCodigoTelefonia(15)))
+        Producto(14, 5, 1, 0)
+        Dim sent As New sentMantenimientoPrecio
+        Assert.Equal({2L, 3L}, Codigos(sent.DsRecorrerCodigo(14)))
+        Assert.Equal({1L, 3L}, Codigos(sent.DsRecorrerCodigoTelefonia(14)))
     End Sub
 
     <Fact>
