@@ -15,6 +15,7 @@ Module SqlServer
     ReadOnly Cadena As String = "Data Source=" & Path.GetTempFileName()
     ReadOnly Unicode As Encoding = Encoding.Unicode
     Const Tamano As Integer = 4096
+    ReadOnly Intercalacion As Byte() = {9, 4, &HD0, 0, &H34}
     Dim Transacciones As Long
 
     Sub Main(args As String())
@@ -94,8 +95,7 @@ Module SqlServer
                         Select Case BitConverter.ToUInt16(m, p)
                             Case 5
                                 tr = cn.BeginTransaction()
-                                Transacciones += 1
-                                id = BitConverter.GetBytes(Transacciones)
+                                id = BitConverter.GetBytes(Threading.Interlocked.Increment(Transacciones))
                                 Token(w, &HE3, CByte(8), CByte(8), id, CByte(0))
                             Case 7, 8
                                 If m(p) = 7 Then tr.Commit() Else tr.Rollback()
@@ -113,8 +113,6 @@ Module SqlServer
             cliente.Close()
         End Try
     End Sub
-
-    ReadOnly Intercalacion As Byte() = {9, 4, &HD0, 0, &H34}
 
     ' One message, put together from its packets.
     Function Recibir(red As Stream, ByRef tipo As Byte) As Byte()
