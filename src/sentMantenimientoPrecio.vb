@@ -181,10 +181,9 @@ Public Class sentMantenimientoPrecio
 
             Finally
                 dr.Close()
-                ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
     End Function
     Function ExisteDetallePrecio(ByVal Codigo_Producto As String, ByVal Codigo_Sucursal As Long, ByVal Codigo_Empresa As Long, _
@@ -220,10 +219,9 @@ Public Class sentMantenimientoPrecio
 
             Finally
                 dr.Close()
-                ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
     End Function
     Function ExisteDetallePrecioTelefonia(ByVal Codigo_Producto As String, ByVal Codigo_Sucursal As Long, ByVal Codigo_Empresa As Long, _
@@ -258,10 +256,9 @@ Public Class sentMantenimientoPrecio
 
             Finally
                 dr.Close()
-                ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
     End Function
 
