@@ -430,12 +430,12 @@ Public Class sentMantenimientoPrecio
         Return 0
     End Function
     Private Shared Function GetMacAddress() As String
-        Dim managementClass As String = "SELECT * FROM Win32_NetworkAdapterConfiguration where IPEnabled = true"
+        Dim wmiQuery As String = "SELECT * FROM Win32_NetworkAdapterConfiguration where IPEnabled = true"
         ' Returns the MAC of the first IP-enabled adapter WMI enumerates that has one, or "" if
         ' none does.
-        For Each objOBJECT As System.Management.ManagementObject In New System.Management.ManagementObjectSearcher(managementClass).Get
-            Dim strMacAddress As String = CType(objOBJECT("MacAddress"), String)
-            If Not (strMacAddress Is Nothing) Then
+        For Each objAdapter As System.Management.ManagementObject In New System.Management.ManagementObjectSearcher(wmiQuery).Get
+            Dim strMacAddress As String = CType(objAdapter("MacAddress"), String)
+            If strMacAddress IsNot Nothing Then
                 Return strMacAddress
             End If
         Next
